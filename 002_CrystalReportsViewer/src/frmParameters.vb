@@ -303,6 +303,8 @@ Public Class frmParameters
         Dim rv As New ParameterRangeValue
         For Each ctl As ParameterControl In _valores
             p = ctl.ParameterField
+            ' A value added by an earlier Ok that stopped at a missing value is not added twice.
+            p.CurrentValues.Clear()
             Dim val1 As Object = Nothing
             Dim esCheckboxSelectedO As Boolean = False
             Dim esCheckboxSelectedE As Boolean = False

@@ -1,5 +1,6 @@
 Imports System.Data.Odbc
 Imports System.IO
+Imports System.Threading
 Imports ControlsSAP.Controls
 Imports CrystalDecisions.Shared
 Imports Xunit
@@ -57,6 +58,39 @@ Public Class ParametersTests
         Return CType(Assert.Single(p.CurrentValues), ParameterDiscreteValue).Value
     End Function
 
+    ''' <summary>Clicks Ok; True when that showed a message box, which is then closed.</summary>
+    Private Shared Function PulsarOk(frm As Form) As Boolean
+        Dim aviso As Boolean = False
+        Using rellotge As New Windows.Forms.Timer With {.Interval = 50}
+            AddHandler rellotge.Tick, Sub()
+                                          rellotge.Stop()
+                                          aviso = True
+                                          Application.OpenForms.Cast(Of Form).First(Function(f) f IsNot frm).Close()
+                                      End Sub
+            rellotge.Start()
+            CType(frm.Controls("btnOk"), Button).PerformClick()
+        End Using
+        Return aviso
+    End Function
+
+    ''' <summary>A real double click on the control through the X server, with the keys held down.</summary>
+    Private Shared Sub DobleClic(c As Control, teclas As String)
+        Dim punt As Drawing.Point = c.PointToScreen(New Drawing.Point(2, 2))
+        Xdotool("mousemove " & punt.X & " " & punt.Y)
+        c.FindForm().Activate()
+        If teclas <> "" Then Xdotool("keydown " & teclas)
+        Xdotool("click --repeat 2 --delay 50 1")
+        If teclas <> "" Then Xdotool("keyup " & teclas)
+    End Sub
+
+    Private Shared Sub Xdotool(args As String)
+        Process.Start("xdotool", args).WaitForExit()
+        For i As Integer = 1 To 20
+            Application.DoEvents()
+            Thread.Sleep(10)
+        Next
+    End Sub
+
     <Fact>
     Public Sub CommandLineValuesGetNoRow()
         Dim codigo As ParameterField = Campo("Codigo", ParameterValueKind.NumberParameter)
@@ -94,5 +128,68 @@ Public Class ParametersTests
         Assert.False(frm.ValidateChildren())
         fecha.Text = CStr(Today)
         Assert.True(frm.ValidateChildren())
+    End Sub
+
+    <Fact>
+    Public Sub ListsComeFromDefaultValuesOrFromSql()
+        Dim frm As frmParameters = Abrir({Campo("Serie", ParameterValueKind.StringParameter, defecto:={"A", "Serie A", "B", ""}),
+                                          Campo("Cliente", ParameterValueKind.StringParameter, defecto:={"-SQL", "SELECT codigo, nombre FROM clientes ORDER BY nombre", "-VM", "codigo", "-DM", "nombre"})})
+        Dim listas() As SAPListBox = frm.Controls.OfType(Of SAPListBox).OrderBy(Function(c) c.Top).ToArray()
+        Assert.Equal({"A|Serie A", "B|B"}, CType(listas(0).DataSource, DataTable).Rows.Cast(Of DataRow).Select(Function(r) r(0) & "|" & r(1)))
+        Assert.Equal("A", listas(0).SelectedValue)
+        Assert.Equal(2, CType(listas(1).DataSource, DataTable).Rows.Count)
+        Assert.Equal({"C1", "Alfa"}, {listas(1).SelectedValue, listas(1).Text})
+
+        Dim ex As Exception = Assert.Throws(Of Exception)(Sub() Abrir({Campo("Cliente", ParameterValueKind.StringParameter, defecto:={"-SQL", "SELECT codigo FROM clientes", "-VM", "codigo", "-DM", "nombre"})}))
+        Assert.StartsWith("La columna nombre no existe", ex.Message)
+        ex = Assert.Throws(Of Exception)(Sub() Abrir({Campo("Cliente", ParameterValueKind.StringParameter, defecto:={"-SQL", "SELECT * FROM proveedores"})}))
+        Assert.StartsWith("Error en la consulta SELECT * FROM proveedores", ex.Message)
+    End Sub
+
+    <Fact>
+    Public Sub OkStoresTheValuesOnceTheRequiredOnesAreGiven()
+        Dim importe As ParameterField = Campo("Importe", ParameterValueKind.NumberParameter, DiscreteOrRangeKind.RangeValue)
+        importe.IsOptionalPrompt = True
+        Dim detallado As ParameterField = Campo("Detallado", ParameterValueKind.BooleanParameter)
+        Dim nombre As ParameterField = Campo("Nombre", ParameterValueKind.StringParameter)
+        Dim frm As frmParameters = Abrir({importe, detallado, nombre})
+        Dim cajas() As SAPTextBox = frm.Controls.OfType(Of SAPTextBox).OrderBy(Function(c) c.Top).ThenBy(Function(c) c.Left).ToArray()
+        cajas(0).Text = "10"
+        Assert.True(PulsarOk(frm))
+        Assert.True(frm.IsCancel And frm.Visible)
+        Assert.Empty(nombre.CurrentValues)
+
+        cajas(2).Text = "Ana"
+        Assert.False(PulsarOk(frm))
+        Assert.False(frm.IsCancel Or frm.Visible)
+        Assert.Equal(Of Object)("Ana", Valor(nombre))
+        Assert.Equal(Of Object)(False, Valor(detallado))
+        Dim rango As ParameterRangeValue = CType(Assert.Single(importe.CurrentValues), ParameterRangeValue)
+        Assert.Equal(Of Object)({"10", Integer.MaxValue}, {rango.StartValue, rango.EndValue})
+    End Sub
+
+    <Fact>
+    Public Sub ShiftCtrlDoubleClickShowsTheParameterName()
+        Dim importe As ParameterField = Campo("ImpTotal", ParameterValueKind.NumberParameter)
+        importe.PromptText = "Importe total"
+        Dim rotulo As SAPLabel = Abrir({importe}).Controls.OfType(Of SAPLabel).Single()
+        DobleClic(rotulo, "")
+        Assert.Equal("Importe total", rotulo.Text)
+        DobleClic(rotulo, "shift+ctrl")
+        Assert.Equal("ImpTotal", rotulo.Text)
+    End Sub
+
+    <Fact>
+    Public Sub TextsComeFromTheLanguageTableAndProgressGoesToTheLog()
+        Dim tabla As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "idioma.txt")
+        File.WriteAllLines(tabla, {"2755=Parameters needed", "1108=to"})
+        Try
+            Dim frm As frmParameters = Abrir({Campo("Importe", ParameterValueKind.NumberParameter, DiscreteOrRangeKind.RangeValue)})
+            Assert.Equal("Parameters needed", frm.Text)
+            Assert.Equal({"SAPLabel:ImporteDe", "SAPTextBox:", "SAPLabel:to", "SAPTextBox:"}, Filas(frm))
+        Finally
+            File.Delete(tabla)
+        End Try
+        Assert.Contains("Tratando parametro 0", File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CrystalReportsViewer.log")))
     End Sub
 End Class

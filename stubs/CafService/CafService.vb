@@ -40,17 +40,23 @@ Public Class CafService
                 Return
             End Try
             Dim respuesta As XElement
+            Dim estado As Integer = 200
             Try
                 respuesta = Answer(ctx.Request.Headers("SOAPAction"), XDocument.Load(ctx.Request.InputStream))
             Catch ex As Exception
-                ctx.Response.StatusCode = 500
+                estado = 500
                 respuesta = New XElement(Soap + "Fault", New XElement("faultcode", "soap:Client"), New XElement("faultstring", ex.Message))
             End Try
             Dim sobre As New XElement(Soap + "Envelope", New XAttribute(XNamespace.Xmlns + "soap", Soap.NamespaceName), New XElement(Soap + "Body", respuesta))
             Dim bytes() As Byte = Text.Encoding.UTF8.GetBytes(sobre.ToString(SaveOptions.DisableFormatting))
-            ctx.Response.ContentType = "text/xml; charset=utf-8"
-            ctx.Response.OutputStream.Write(bytes, 0, bytes.Length)
-            ctx.Response.Close()
+            Try
+                ctx.Response.StatusCode = estado
+                ctx.Response.ContentType = "text/xml; charset=utf-8"
+                ctx.Response.OutputStream.Write(bytes, 0, bytes.Length)
+                ctx.Response.Close()
+            Catch
+                ' The caller went away, as a cancelled call does.
+            End Try
         Loop
     End Sub
 
