@@ -85,8 +85,9 @@ Public Class CafService
         If Not _cafs(rut).ContainsKey(tipoDTE) Then _cafs(rut)(tipoDTE) = New List(Of Long())
         Dim lista As List(Of Long()) = _cafs(rut)(tipoDTE)
         Dim inicio As Long = If(lista.Count = 0, 1, lista.Last()(1) + 1)
-        lista.Add({inicio, inicio + FoliosPorCaf - 1})
-        Return Response("Download", 0, New XElement("descripcion", String.Format("CAF tipo {0} de {1}: folios {2} a {3}", tipoDTE, rut, inicio, inicio + FoliosPorCaf - 1)))
+        Dim termino As Long = inicio + FoliosPorCaf - 1
+        lista.Add({inicio, termino})
+        Return Response("Download", 0, New XElement("descripcion", String.Format("CAF tipo {0} de {1}: folios {2} a {3}", tipoDTE, rut, inicio, termino)))
     End Function
 
     Private Function Consulta(rut As String, tipoDTE As Integer?, esGlobal As Boolean) As XElement
