@@ -342,11 +342,9 @@ Public Class frmParameters
             End If
             Select Case p.DiscreteOrRangeKind
                 Case CrystalDecisions.Shared.DiscreteOrRangeKind.DiscreteValue
-                    ' In Visual Basic, comparing a value with Nothing also treats an empty string
-                    ' as Nothing, so an empty optional text adds no current value. An unchecked
-                    ' box gives False, which also equals Nothing, so esCheckboxSelectedO makes
-                    ' sure it is still added.
-                    If val1 <> Nothing Or esCheckboxSelectedO = True Then
+                    ' An empty optional text adds no current value. The value is tested as text,
+                    ' so a zero or an unchecked box (False) is still added.
+                    If Not String.IsNullOrEmpty(val1) Or esCheckboxSelectedO = True Then
                         dv = New ParameterDiscreteValue
                         dv.Value = val1
                         p.CurrentValues.Add(dv)
@@ -356,7 +354,7 @@ Public Class frmParameters
                     ' An empty start is replaced by a very low bound so the range has no lower
                     ' limit: 1/1/1800 for dates, Integer.MinValue for numbers and "-" for strings.
                     ' Other kinds, such as currency, leave StartValue unset.
-                    If val1 = Nothing Then
+                    If String.IsNullOrEmpty(val1) Then
                         Select Case p.ParameterValueKind
                             Case ParameterValueKind.DateParameter, ParameterValueKind.DateTimeParameter
                                 rv.StartValue = #1/1/1800#
@@ -368,10 +366,9 @@ Public Class frmParameters
                     Else
                         rv.StartValue = val1
                     End If
-                    ' esCheckboxSelectedE is checked here because an unchecked end box gives
-                    ' False, which equals Nothing and would otherwise be replaced by a default
-                    ' bound.
-                    If val2 = Nothing And esCheckboxSelectedE = False Then
+                    ' Start and end are tested as text, so a zero or an unchecked box (False) keeps
+                    ' its value and gets no default bound.
+                    If String.IsNullOrEmpty(val2) And esCheckboxSelectedE = False Then
                         Select Case p.ParameterValueKind
                             Case ParameterValueKind.DateParameter, ParameterValueKind.DateTimeParameter
                                 rv.EndValue = #12/31/9000#
