@@ -297,10 +297,9 @@ Public Class frmParameters
         End Try
     End Sub
     Private Sub CompleteData()
-        Dim ps As New ParameterFields
-        Dim p As New ParameterField
+        Dim p As ParameterField
         Dim dv As ParameterDiscreteValue
-        Dim rv As New ParameterRangeValue
+        Dim rv As ParameterRangeValue
         For Each ctl As ParameterControl In _valores
             p = ctl.ParameterField
             ' A value added by an earlier Ok that stopped at a missing value is not added twice.
