@@ -162,7 +162,7 @@ Public Class frmParameters
         t.Text = ""
         If p.ParameterValueType <> ParameterValueKind.BooleanParameter Then
             If p.DefaultValues.Count <> 0 Then
-                Dim sDefval As String = ""
+                Dim query As String = ""
                 For Each dv As ParameterDiscreteValue In p.DefaultValues
                     Dim sDefValue As String = CStr(dv.Value)
                     sDefValue = sDefValue.Trim
@@ -177,17 +177,17 @@ Public Class frmParameters
                             Case "-VM"
                                 t.ValueMember = dv.Description
                             Case "-SQL"
-                                sDefval = dv.Description
+                                query = dv.Description
                                 Try
                                     Dim ds1 As New DataSet
                                     Dim da As System.Data.Odbc.OdbcDataAdapter
-                                    da = New System.Data.Odbc.OdbcDataAdapter(sDefval, connexio)
+                                    da = New System.Data.Odbc.OdbcDataAdapter(query, connexio)
                                     da.Fill(ds1, "SQL")
                                     t.DataSource = ds1.Tables("SQL")
                                 Catch ex As Exception
                                     ' The query text is put into the message so it shows which
                                     ' query failed. The original error is kept only as text.
-                                    Throw New Exception("Error en la consulta " & sDefval & vbCrLf & ex.Message)
+                                    Throw New Exception("Error en la consulta " & query & vbCrLf & ex.Message)
                                 End Try
                             Case Else
                                 Dim Desc As String = dv.Description
@@ -202,10 +202,10 @@ Public Class frmParameters
                 ' AddControls throws, and the exception leaves the constructor.
                 Dim Taula As DataTable = CType(t, SAPListBox).DataSource
                 If Taula.Columns.IndexOf(t.ValueMember) = -1 Then
-                    Throw New Exception("La columna " & t.ValueMember & " no existe en la consulta " & sDefval)
+                    Throw New Exception("La columna " & t.ValueMember & " no existe en la consulta " & query)
                 End If
                 If Taula.Columns.IndexOf(t.DisplayMember) = -1 Then
-                    Throw New Exception("La columna " & t.DisplayMember & " no existe en la consulta " & sDefval)
+                    Throw New Exception("La columna " & t.DisplayMember & " no existe en la consulta " & query)
                 End If
             End If
         End If
