@@ -305,11 +305,11 @@ Public Class frmParameters
             ' A value added by an earlier Ok that stopped at a missing value is not added twice.
             p.CurrentValues.Clear()
             Dim val1 As Object = Nothing
-            Dim esCheckboxSelectedO As Boolean = False
-            Dim esCheckboxSelectedE As Boolean = False
+            Dim esCheckboxInicio As Boolean = False
+            Dim esCheckboxFin As Boolean = False
             If p.ParameterValueKind = ParameterValueKind.BooleanParameter Then
                 val1 = DirectCast(ctl.Control, SAPCheckBox).Checked
-                esCheckboxSelectedO = True
+                esCheckboxInicio = True
             Else
                 If p.DefaultValues.Count <> 0 Then
                     val1 = DirectCast(ctl.Control, SAPListBox).SelectedValue
@@ -326,7 +326,7 @@ Public Class frmParameters
             If p.DiscreteOrRangeKind = CrystalDecisions.Shared.DiscreteOrRangeKind.RangeValue Then
                 If p.ParameterValueKind = ParameterValueKind.BooleanParameter Then
                     val2 = DirectCast(ctl.Control2, SAPCheckBox).Checked
-                    esCheckboxSelectedE = True
+                    esCheckboxFin = True
                 Else
                     If p.DefaultValues.Count <> 0 Then
                         val2 = DirectCast(ctl.Control2, SAPListBox).SelectedValue
@@ -343,7 +343,7 @@ Public Class frmParameters
                 Case CrystalDecisions.Shared.DiscreteOrRangeKind.DiscreteValue
                     ' An empty optional text adds no current value. The value is tested as text,
                     ' so a zero or an unchecked box (False) is still added.
-                    If Not String.IsNullOrEmpty(val1) Or esCheckboxSelectedO = True Then
+                    If Not String.IsNullOrEmpty(val1) Or esCheckboxInicio = True Then
                         dv = New ParameterDiscreteValue
                         dv.Value = val1
                         p.CurrentValues.Add(dv)
@@ -367,7 +367,7 @@ Public Class frmParameters
                     End If
                     ' Start and end are tested as text, so a zero or an unchecked box (False) keeps
                     ' its value and gets no default bound.
-                    If String.IsNullOrEmpty(val2) And esCheckboxSelectedE = False Then
+                    If String.IsNullOrEmpty(val2) And esCheckboxFin = False Then
                         Select Case p.ParameterValueKind
                             Case ParameterValueKind.DateParameter, ParameterValueKind.DateTimeParameter
                                 rv.EndValue = #12/31/9000#
