@@ -70,7 +70,7 @@ Public Class frmParameters
                                 log("  DiscreteOrRangeKind.DiscreteValue..CurrentValues.Add")
                                 p(i).CurrentValues.Add(discreteVal)
                                 log("  DiscreteOrRangeKind.DiscreteValue..ok")
-                                I2 = i + 1
+                                I2 = I2 + 1
                             Case DiscreteOrRangeKind.RangeValue
                                 log("  DiscreteOrRangeKind.RangeValue..")
                                 Dim rangeVal As New ParameterRangeValue
